@@ -1,9 +1,23 @@
 Imports System.Windows.Forms
 Imports Xunit
 
-' Form1 is never closed or disposed here: its Disposed handler runs End, which would end the
-' test host. Each test stops its count and hides its form before it returns.
+' Each test gets a shown Form1 of its own. It is never closed or disposed: its Disposed handler
+' runs End, which would end the test host. Dispose stops its count and hides it instead.
+<Collection("Form1 windows")>
 Public Class Form1Tests
+    Implements IDisposable
+
+    Private ReadOnly form As New Form1()
+
+    Public Sub New()
+        form.Show()
+        Pump(50)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        form.Hide()
+        StopCount()
+    End Sub
 
     Private Shared Sub PumpUntil(ByVal done As Func(Of Boolean), ByVal ms As Integer)
         Dim until = Date.Now.AddMilliseconds(ms)
@@ -17,78 +31,62 @@ Public Class Form1Tests
         PumpUntil(Function() False, ms)
     End Sub
 
-    Private Shared Function Shown() As Form1
-        Dim form As New Form1()
-        form.Show()
-        Pump(50)
-        Return form
-    End Function
-
-    Private Shared Sub Press(ByVal form As Form1, ByVal button As String)
+    Private Sub Press(ByVal button As String)
         CType(form.Controls(button), Button).PerformClick()
     End Sub
 
-    Private Shared Function Count(ByVal form As Form1) As Integer
+    Private Function Count() As Integer
         Return CInt(form.Controls("Label1").Text)
     End Function
 
-    Private Shared Function Bar(ByVal form As Form1) As Integer
+    Private Function Bar() As Integer
         Return CType(form.Controls("ProgressBar1"), ProgressBar).Value
     End Function
 
     ' Stop, then pump until the count's last Invoke has run and its thread has ended.
-    Private Shared Sub StopCount(ByVal form As Form1)
-        Press(form, "Button2")
+    Private Sub StopCount()
+        Press("Button2")
         Pump(200)
     End Sub
 
     <Fact>
     Public Sub LoadClearsTheLabel()
-        Dim form = Shown()
         Assert.Equal("", form.Controls("Label1").Text)
-        form.Hide()
     End Sub
 
     <Fact>
     Public Sub StartCountsUpWhileTheBarClimbs()
-        Dim form = Shown()
-        Press(form, "Button1")
+        Press("Button1")
         Pump(300)
-        Dim first = Count(form)
+        Dim first = Count()
         Pump(300)
-        StopCount(form)
-        Assert.True(Count(form) > first, $"label {first} then {Count(form)}")
-        Assert.Equal(Count(form) + 1, Bar(form))
-        form.Hide()
+        StopCount()
+        Assert.True(Count() > first, $"label {first} then {Count()}")
+        Assert.Equal(Count() + 1, Bar())
     End Sub
 
     <Fact>
     Public Sub StopKeepsTheNumberAndStartCountsFromZeroAgain()
-        Dim form = Shown()
-        StopCount(form)
+        StopCount()
         Assert.Equal("", form.Controls("Label1").Text)
-        Press(form, "Button1")
+        Press("Button1")
         Pump(400)
-        StopCount(form)
-        Dim stopped = Count(form)
+        StopCount()
+        Dim stopped = Count()
         Pump(300)
         Assert.True(stopped > 0)
-        Assert.Equal(stopped, Count(form))
-        Press(form, "Button1")
-        PumpUntil(Function() Count(form) <> stopped, 2000)
-        Assert.Equal(0, Count(form))
-        StopCount(form)
-        form.Hide()
+        Assert.Equal(stopped, Count())
+        Press("Button1")
+        PumpUntil(Function() Count() <> stopped, 2000)
+        Assert.Equal(0, Count())
     End Sub
 
     <Fact>
     Public Sub BarDropsToZeroAfterAHundredAndClimbsAgain()
-        Dim form = Shown()
-        Press(form, "Button1")
-        PumpUntil(Function() form.Controls("Label1").Text <> "" AndAlso Count(form) >= 102, 20000)
-        StopCount(form)
-        Assert.True(Count(form) >= 102)
-        Assert.Equal(Count(form) - 100, Bar(form))
-        form.Hide()
+        Press("Button1")
+        PumpUntil(Function() form.Controls("Label1").Text <> "" AndAlso Count() >= 102, 20000)
+        StopCount()
+        Assert.True(Count() >= 102)
+        Assert.Equal(Count() - 100, Bar())
     End Sub
 End Class
