@@ -6,6 +6,7 @@ Imports System.Threading.Thread
 Public Class Form1
     ' declare gloabal variable
     Private ThreadActive As Boolean = False
+    Private CountThread As Thread
 
     'declare DLLImport
     <System.Runtime.InteropServices.DllImportAttribute("user32.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
@@ -20,9 +21,9 @@ Public Class Form1
 
         Try
             For i = 0 To 1000
-                ' Checked on every pass, so Stop or closing the form ends the loop within about
-                ' one 50 ms sleep.
-                If ThreadActive = False Then
+                ' Checked on every pass, so Stop, closing the form or a new Start ends the loop
+                ' within about one 50 ms sleep.
+                If ThreadActive = False OrElse Thread.CurrentThread IsNot CountThread Then
                     Exit For
                 End If
                 Dim d = New DelSetLabelNumber(AddressOf SetLabelNumber)
@@ -47,9 +48,9 @@ Public Class Form1
                 ' 1001 passes at 50 ms take about 50 seconds.
                 Thread.Sleep(50)
             Next
-            ThreadActive = False
-        Catch ex As ThreadStartException
-            Thread.ResetAbort()
+            If Thread.CurrentThread Is CountThread Then ThreadActive = False
+        Catch ex As InvalidOperationException
+            ' The form was closed while an Invoke was waiting on it; the count ends with it.
         End Try
     End Sub
 
@@ -80,6 +81,7 @@ Public Class Form1
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         Dim oThread As New Thread(AddressOf CountUp)
         ThreadActive = True
+        CountThread = oThread
         oThread.Start()
     End Sub
 

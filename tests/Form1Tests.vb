@@ -66,6 +66,25 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
+    Public Sub StartWhileCountingLeavesOneCount()
+        Press("Button1")
+        Pump(300)
+        Press("Button1")
+        Pump(150)
+        ' Two counts would write their numbers in turn, so the label would go back; the new count
+        ' must go on.
+        Dim seen As New List(Of Integer)
+        PumpUntil(Function()
+                      seen.Add(Count())
+                      Return False
+                  End Function, 500)
+        For n = 1 To seen.Count - 1
+            Assert.True(seen(n) >= seen(n - 1), String.Join(" ", seen))
+        Next
+        Assert.True(seen.Last() > seen.First(), String.Join(" ", seen))
+    End Sub
+
+    <Fact>
     Public Sub StopKeepsTheNumberAndStartCountsFromZeroAgain()
         StopCount()
         Assert.Equal("", form.Controls("Label1").Text)
